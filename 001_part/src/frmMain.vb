@@ -50,7 +50,7 @@ Public Class frmMain
         Dim pic As New PictureBox
         With pic
             .SizeMode = PictureBoxSizeMode.AutoSize
-            .Image = img
+            .Image = New Bitmap(img)
             .Top = 0
             .Left = 0
         End With
@@ -65,7 +65,7 @@ Public Class frmMain
         Dim pic2 As New PictureBox
         With pic2
             .SizeMode = PictureBoxSizeMode.AutoSize
-            .Image = img2
+            .Image = New Bitmap(img2)
             ' This stacks the second picture 5 px below the first. For example, a 100-high
             ' thumbnail gives Top 105.
             .Top = pic.Height + pic.Top + 5

@@ -17,6 +17,16 @@ Public Class ThumbnailCreator
     Private getLicense As Boolean
     Private intMode As Drawing2D.InterpolationMode
 
+    Public Sub New()
+        MyBase.New()
+
+        license = System.ComponentModel.LicenseManager.Validate(GetType(ThumbnailCreator), Me)
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+    End Sub
+
     ''' <summary>
     ''' Only names matching an installed encoder's FormatDescription, such as "JPEG" or "PNG",
     ''' are kept. Any other name falls back to "JPEG", so the getter always returns a name that
