@@ -361,6 +361,7 @@ QuitWithError:
             txtReg.Enabled = False
 
             Registered = True
+            RegisterType = GUIDType.FullVersion
 
         Catch ex As Exception
             MsgBox("We're sorry, our server has returned an error trying to register your full version." & Chr(13) & _
@@ -676,6 +677,7 @@ QuitWithError:
             txtReg.Enabled = False
 
             Registered = True
+            RegisterType = GUIDType.FullVersion
 
         Catch ex As Exception
             MsgBox("We're sorry, our server has returned an error trying to register your full version." & Chr(13) & _

@@ -365,7 +365,7 @@ ReturnError:
         End If
         Dim dateAsNumber As Long
         dateAsNumber = CLng(Convert.ToInt64(s) / 367)
-        Return DateAdd(DateInterval.Second, dateAsNumber, Convert.ToDateTime("13 May 1942 20:38:47"))
+        Return Convert.ToDateTime("13 May 1942 20:38:47").AddSeconds(dateAsNumber)
     End Function
 
     ''' <summary>
