@@ -36,6 +36,22 @@ Public Class ExampleAppTests
         Return count
     End Function
 
+    ' Runs an action that opens modal windows, closing each as it appears; returns their titles.
+    Private Function CloseDialogsDuring(ByVal action As Action) As List(Of String)
+        Dim titles As New List(Of String)
+        Using closer As New Timer With {.Interval = 200}
+            AddHandler closer.Tick, Sub()
+                                        For Each open As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToArray()
+                                            titles.Add(open.Text)
+                                            open.Close()
+                                        Next
+                                    End Sub
+            closer.Start()
+            action()
+        End Using
+        Return titles
+    End Function
+
     <Fact>
     Public Sub StartOpensTheMainWindow()
         Assert.Same(GetType(frmMain), GetType(frmMain).Assembly.EntryPoint.DeclaringType)
@@ -53,6 +69,15 @@ Public Class ExampleAppTests
         Assert.All(pictures, Sub(p) Assert.Equal(New Size(100, 100), p.Image.Size))
         Assert.Equal(0, LightPixelsInCorner(pictures(0).Image))
         Assert.True(LightPixelsInCorner(pictures(1).Image) > 20)
+
+        ' A file that is not an image, chosen through Convert..., is refused with a message, and
+        ' the thumbnails stay.
+        Dim notImage As String = Path.ChangeExtension(picture, ".txt")
+        File.WriteAllText(notImage, "not an image")
+        form.FileDlg.FileName = notImage
+        Assert.Equal({"Open", form.Text}, CloseDialogsDuring(AddressOf form.bOpen.PerformClick))
+        Assert.Equal(2, form.pnlMain.Controls.OfType(Of PictureBox)().Count())
+        File.Delete(notImage)
     End Sub
 
     <Fact>

@@ -7,8 +7,12 @@ Public Class frmMain
         FileDlg.ShowDialog()
         If FileDlg.FileName <> "" Then
             lblFile.Text = FileDlg.FileName
-            ConvertFileToImage()
-            bSave.Enabled = True
+            Try
+                ConvertFileToImage()
+                bSave.Enabled = True
+            Catch ex As ArgumentException
+                MsgBox("The file chosen could not be opened as an image:" & Chr(13) & ex.Message, MsgBoxStyle.Exclamation, Me.Text)
+            End Try
         Else
             bSave.Enabled = False
         End If
@@ -34,18 +38,27 @@ Public Class frmMain
     Public Sub ConvertFileToImage()
 
         ThumbnailCreator1.InterpolationMode = InterpolationMode.Default
-        Dim img As Image = ThumbnailCreator1.ConvertImage(New Bitmap(lblFile.Text), Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
+        Dim source As New Bitmap(lblFile.Text)
+        Dim img As Image = ThumbnailCreator1.ConvertImage(source, Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
         ' This pass runs after the default one and just before WriteText, so the component holds
         ' the high-quality result when the watermark is drawn.
         ThumbnailCreator1.InterpolationMode = InterpolationMode.HighQualityBicubic
-        Dim img2 As Image = ThumbnailCreator1.ConvertImage(New Bitmap(lblFile.Text), Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
-        ThumbnailCreator1.WriteText("© Watermark", New Font("Arial", 8), Color.White, 1, 1)
+        Dim img2 As Image = ThumbnailCreator1.ConvertImage(source, Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
+        source.Dispose()
+        Using watermarkFont As New Font("Arial", 8)
+            ThumbnailCreator1.WriteText("© Watermark", watermarkFont, Color.White, 1, 1)
+        End Using
         ' The watermarked image is read back from the component, so the second picture shows the
         ' watermark.
         img2 = ThumbnailCreator1.ThumbnailImage
 
 
-        ' This removes the previous run's pictures and labels before new ones are added.
+        ' This removes and disposes the previous run's pictures, their images and labels before new
+        ' ones are added.
+        For Each old As Control In pnlMain.Controls.Cast(Of Control)().ToArray()
+            If TypeOf old Is PictureBox Then DirectCast(old, PictureBox).Image.Dispose()
+            old.Dispose()
+        Next
         pnlMain.Controls.Clear()
         Dim pic As New PictureBox
         With pic

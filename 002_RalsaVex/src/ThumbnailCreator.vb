@@ -177,7 +177,7 @@ Public Class ThumbnailCreator
     ''' <summary>
     ''' Works only from its parameters plus InterpolationMode. The stored format, quality, size
     ''' and thumbnail are not used or changed; only ThumbnailLength is updated, from the written
-    ''' file.
+    ''' file. Returns Nothing, and writes nothing, when no installed encoder matches the format.
     ''' </summary>
     <System.ComponentModel.Description("Resizes an image in a file to a new image file.")> _
     Public Function ConvertFile(ByVal fromFile As String, ByVal toFile As String, _
@@ -186,6 +186,9 @@ Public Class ThumbnailCreator
                                 ByVal thumbSize As Size) As String
 
         Dim imgCodec As ImageCodecInfo = GetImageCodec(imageFormat)
+        If imgCodec Is Nothing Then
+            Return Nothing
+        End If
         Dim newBitmap As New Bitmap(thumbSize.Width, thumbSize.Height)
         Dim newDrawing As Graphics = Graphics.FromImage(newBitmap)
         newDrawing.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
@@ -200,7 +203,10 @@ Public Class ThumbnailCreator
         encParms.Param(0) = encParm
         Dim getImg As Image = Image.FromFile(fromFile)
         newDrawing.DrawImage(getImg, 0, 0, newBitmap.Width, newBitmap.Height)
+        getImg.Dispose()
+        newDrawing.Dispose()
         newBitmap.Save(toFile, imgCodec, encParms)
+        newBitmap.Dispose()
         imgLen = FileLen(toFile)
         Return toFile
     End Function
@@ -261,12 +267,14 @@ Public Class ThumbnailCreator
         Else
             newDrawing.DrawImage(bigImage, 0, 0, iWidth, iHeight)
         End If
+        newDrawing.Dispose()
 
         ' Encoding through the codec makes the thumbnail carry the chosen format's
         ' compression, and makes ThumbnailLength the encoded byte count. The stream stays open
         ' because an Image from FromStream reads from it for its lifetime.
         Dim outStream As New System.IO.MemoryStream()
         newBitmap.Save(outStream, imgCodec, encParms)
+        newBitmap.Dispose()
 
         Dim imgConvert As Image = Image.FromStream(outStream)
         ' Saves the thumbnail and length of the thumbnail
@@ -322,7 +330,10 @@ Public Class ThumbnailCreator
         newDrawing.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         newDrawing.InterpolationMode = intMode
 
-        newDrawing.DrawString(text, textFont, New SolidBrush(textColor), x, y)
+        Using textBrush As New SolidBrush(textColor)
+            newDrawing.DrawString(text, textFont, textBrush, x, y)
+        End Using
+        newDrawing.Dispose()
 
         Dim outStream As New System.IO.MemoryStream()
         Dim imgQualit As Long = imgQual
@@ -330,6 +341,7 @@ Public Class ThumbnailCreator
         Dim encParms As New EncoderParameters()
         encParms.Param(0) = encParm
         newBitmap.Save(outStream, imgCodec, encParms)
+        newBitmap.Dispose()
         Dim imgConvert As Image = Image.FromStream(outStream)
         imgThumb = imgConvert
         imgLen = outStream.Length
@@ -337,7 +349,9 @@ Public Class ThumbnailCreator
 
     Private Sub ThumbnailCreator_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         If imgThumb Is Nothing Then
-            e.Graphics.DrawString("RalsaVex.ThumbnailCreator", New Font("Arial", 8, FontStyle.Regular), New SolidBrush(Color.Black), 0, 0)
+            Using textFont As New Font("Arial", 8, FontStyle.Regular), textBrush As New SolidBrush(Color.Black)
+                e.Graphics.DrawString("RalsaVex.ThumbnailCreator", textFont, textBrush, 0, 0)
+            End Using
         Else
             ' Drawn at its natural size from the top-left corner, without scaling to the
             ' control.
