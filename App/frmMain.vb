@@ -43,14 +43,14 @@ Public Class frmMain
         ' This pass runs after the default one and just before WriteText, so the component holds
         ' the high-quality result when the watermark is drawn.
         ThumbnailCreator1.InterpolationMode = InterpolationMode.HighQualityBicubic
-        Dim img2 As Image = ThumbnailCreator1.ConvertImage(source, Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
+        ThumbnailCreator1.ConvertImage(source, Convert.ToInt32(nWidth.Value), Convert.ToInt32(nHeight.Value))
         source.Dispose()
         Using watermarkFont As New Font("Arial", 8)
             ThumbnailCreator1.WriteText("© Watermark", watermarkFont, Color.White, 1, 1)
         End Using
         ' The watermarked image is read back from the component, so the second picture shows the
         ' watermark.
-        img2 = ThumbnailCreator1.ThumbnailImage
+        Dim img2 As Image = ThumbnailCreator1.ThumbnailImage
 
 
         ' This removes and disposes the previous run's pictures, their images and labels before new

@@ -14,7 +14,7 @@ Public Class ThumbnailCreator
     Private imgThumb As Image
     Private imgSize As Size
     Private imgLen As Long
-    Private getLicense As Boolean
+    Private licenseGranted As Boolean
     Private intMode As Drawing2D.InterpolationMode
 
     Public Sub New()
@@ -38,9 +38,7 @@ Public Class ThumbnailCreator
             Return imgFormat
         End Get
         Set(ByVal Value As String)
-            Dim iCodec As ImageCodecInfo
-            iCodec = GetImageCodec(Value)
-            If Not iCodec Is Nothing Then
+            If Not GetImageCodec(Value) Is Nothing Then
                 imgFormat = Value
             Else
                 imgFormat = "JPEG"
@@ -153,10 +151,10 @@ Public Class ThumbnailCreator
     <System.ComponentModel.Browsable(False), System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)> _
     Public Property GotLicense() As Boolean
         Get
-            Return getLicense
+            Return licenseGranted
         End Get
         Set(ByVal Value As Boolean)
-            getLicense = Value
+            licenseGranted = Value
         End Set
     End Property
 
@@ -195,8 +193,8 @@ Public Class ThumbnailCreator
         newDrawing.InterpolationMode = intMode
         ' Held as Long so the single-value Int64 EncoderParameter overload is chosen for
         ' Quality.
-        Dim imgQualit As Long = imageQuality
-        Dim encParm As New EncoderParameter(Encoder.Quality, imgQualit)
+        Dim quality As Long = imageQuality
+        Dim encParm As New EncoderParameter(Encoder.Quality, quality)
         Dim encParms As New EncoderParameters()
         ' The parameterless EncoderParameters constructor makes exactly one slot, so only
         ' Param(0) exists.
@@ -256,8 +254,8 @@ Public Class ThumbnailCreator
         newDrawing.InterpolationMode = intMode
 
         ' Quality of the new thumbnail
-        Dim imgQualit As Long = imgQual
-        Dim encParm As New EncoderParameter(Encoder.Quality, imgQualit)
+        Dim quality As Long = imgQual
+        Dim encParm As New EncoderParameter(Encoder.Quality, quality)
         Dim encParms As New EncoderParameters()
         encParms.Param(0) = encParm
 
@@ -276,15 +274,14 @@ Public Class ThumbnailCreator
         newBitmap.Save(outStream, imgCodec, encParms)
         newBitmap.Dispose()
 
-        Dim imgConvert As Image = Image.FromStream(outStream)
         ' Saves the thumbnail and length of the thumbnail
-        imgThumb = imgConvert
+        imgThumb = Image.FromStream(outStream)
         imgLen = outStream.Length
 
         ' Ensure the size parameter is correct
         ThumbnailSize = imgSize
 
-        Return imgConvert
+        Return imgThumb
     End Function
 
     <System.ComponentModel.Description("Saves the thumbnail to a file.")> _
@@ -336,14 +333,13 @@ Public Class ThumbnailCreator
         newDrawing.Dispose()
 
         Dim outStream As New System.IO.MemoryStream()
-        Dim imgQualit As Long = imgQual
-        Dim encParm As New EncoderParameter(Encoder.Quality, imgQualit)
+        Dim quality As Long = imgQual
+        Dim encParm As New EncoderParameter(Encoder.Quality, quality)
         Dim encParms As New EncoderParameters()
         encParms.Param(0) = encParm
         newBitmap.Save(outStream, imgCodec, encParms)
         newBitmap.Dispose()
-        Dim imgConvert As Image = Image.FromStream(outStream)
-        imgThumb = imgConvert
+        imgThumb = Image.FromStream(outStream)
         imgLen = outStream.Length
     End Sub
 
