@@ -3,7 +3,7 @@ Imports System.IO
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' The example program's jobs, through frmMain as App.exe starts it.
+' The example program, through frmMain as App.exe starts it.
 Public Class ExampleAppTests
     Implements IDisposable
 

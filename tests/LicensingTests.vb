@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Threading
 Imports Microsoft.Win32
 
-' The design-time licensing jobs. Each test writes installation data, which the check refuses,
+' The design-time licensing. Each test writes installation data, which the check refuses,
 ' for its own class, and removes the keys it wrote. Paths that end in a MsgBox are left to a run
 ' by hand (README).
 Public Class LicensingTests

@@ -1,7 +1,7 @@
 Imports System.Drawing.Imaging
 Imports System.IO
 
-' The control's jobs and the rules they rest on.
+' The control's conversions, its text, rotation and saving, and the rules they rest on.
 Public Class ThumbnailCreatorTests
     Private ReadOnly creator As New ThumbnailCreator With {.ImageFormat = "JPEG", .ImageQuality = 75}
     Private ReadOnly source As New Bitmap(400, 300)
